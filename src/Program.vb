@@ -1,0 +1,5 @@
+Module Program
+    Sub Main()
+        ActivateLicense()
+    End Sub
+End Module
