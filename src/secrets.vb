@@ -212,7 +212,7 @@ Module secrets
     End Class
 
     Public Async Function CheckLicenseOnline(ByVal serial As String, ByVal hwid As String) As Task(Of LicenseResult)
-        Dim url As String = "https://licensing.example/api/check_license.php"
+        Dim url As String = If(Environment.GetEnvironmentVariable("WORKTRACE_LICENSE_SERVER"), "https://licensing.example") & "/api/check_license.php"
         Dim result As New LicenseResult()
         Dim data As New With {.serial_number = serial, .hwid = hwid, .model = WorkTrace.secrets.NameApp}
         Dim json As String = JsonConvert.SerializeObject(data)
@@ -239,7 +239,7 @@ Module secrets
     End Function
     ' --- 7. Asinhrona nenametljiva registracija u pozadini ---
     Public Async Function RegisterApplikacija(ByVal serial As String, ByVal hwid As String) As Task(Of Boolean)
-        Dim url As String = "https://licensing.example/api/register_device.php"
+        Dim url As String = If(Environment.GetEnvironmentVariable("WORKTRACE_LICENSE_SERVER"), "https://licensing.example") & "/api/register_device.php"
         Dim data As New With {.serial_number = serial, .hwid = hwid, .model = WorkTrace.secrets.NameApp}
         Dim json As String = JsonConvert.SerializeObject(data)
         Dim content As New StringContent(json, System.Text.Encoding.UTF8, "application/json")
