@@ -195,7 +195,7 @@ Module secrets
     End Function
     ' --- 3. Opcija za Autostart ---
     Sub SetAutostart(enable As Boolean)
-        Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
+        Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
         If key IsNot Nothing Then
             If enable Then
                 key.SetValue(AppName, Application.ExecutablePath)
@@ -203,6 +203,7 @@ Module secrets
                 key.DeleteValue(AppName, False)
             End If
         End If
+        End Using
     End Sub
 
     Public Class LicenseResult
