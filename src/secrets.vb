@@ -143,7 +143,7 @@ Module secrets
             Return Nothing
         End Try
     End Function
-    ' --- 1. Generiše trajan HWID iz CPU ID i Motherboard Serial ---
+    ' --- Generiše trajan HWID iz CPU ID i Motherboard Serial ---
     Public Function GetMachineGuid() As String
         Dim combinedId As String = ""
         Try
@@ -179,7 +179,7 @@ Module secrets
             Return hashStr.Substring(0, 25).Replace("/", "X").Replace("+", "Y") & "_WT"
         End Using
     End Function
-    ' --- 2. Čuva informaciju da li je korisnik ulogovan (zbog plavih uglova) ---
+    ' --- Čuva informaciju da li je korisnik ulogovan (zbog plavih uglova) ---
     Sub SetLoginState(isLoggedIn As Boolean, Optional deviceName As String = "")
         If isLoggedIn Then
             Dim finalName As String = If(String.IsNullOrEmpty(deviceName), Environment.MachineName, deviceName)
@@ -193,7 +193,7 @@ Module secrets
         If settingValue = "0" OrElse String.IsNullOrEmpty(settingValue) Then Return String.Empty
         Return settingValue
     End Function
-    ' --- 3. Opcija za Autostart ---
+    ' --- Opcija za Autostart ---
     Sub SetAutostart(enable As Boolean)
         Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run", True)
         If key IsNot Nothing Then
@@ -238,7 +238,7 @@ Module secrets
         End Using
         Return result
     End Function
-    ' --- 7. Asinhrona nenametljiva registracija u pozadini ---
+    ' --- Asinhrona nenametljiva registracija u pozadini ---
     Public Async Function RegisterApplikacija(ByVal serial As String, ByVal hwid As String) As Task(Of Boolean)
         Dim url As String = If(Environment.GetEnvironmentVariable("WORKTRACE_LICENSE_SERVER"), "https://licensing.example") & "/api/register_device.php"
         Dim data As New With {.serial_number = serial, .hwid = hwid, .model = WorkTrace.secrets.NameApp}
